@@ -187,14 +187,16 @@ Public NotInheritable Class BExThemes
             mSerial = New XmlSerializer(ThemesCollection.GetType())
             ' The file name is appended directly to iPath, so iPath must end with a directory
             ' separator.
-            Dim sw As StreamWriter = New StreamWriter(iPath & "BExThemesOffline.xml")
+            Using sw As StreamWriter = New StreamWriter(iPath & "BExThemesOffline.xml")
 
-            mSerial.Serialize(sw, ThemesCollection)
-            sw.Flush()
-            sw.Close()
+                mSerial.Serialize(sw, ThemesCollection)
+                sw.Flush()
+                sw.Close()
+            End Using
             Return True
         Catch ex As Exception
-            ' Any failure, whether in serializing or in writing, is reported only as False.
+            ' Any failure, whether in serializing or in writing, is reported only as False; the
+            ' file is closed either way.
             Return False
         End Try
     End Function

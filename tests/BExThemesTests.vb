@@ -69,6 +69,10 @@ Public Class BExThemesTests
         Assert.True(BExThemes.LoadFromFile(folder))
         AssertStored()
         Assert.False(BExThemes.Authorized)
+        ' A name XML can't hold fails the save after the file is opened; the file is closed.
+        BExThemes.Add(ChrW(1))
+        Assert.False(BExThemes.SaveToFile(folder))
+        IO.File.Open(folder & "BExThemesOffline.xml", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
     End Sub
 
     <Fact>
