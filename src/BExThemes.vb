@@ -112,15 +112,14 @@ Public NotInheritable Class BExThemes
         ' so the nested THEMES array is not picked first. If no THEMES element exists, the
         ' default theme and authorization keep their previous values.
         Dim nl2 As XmlNodeList = doc.GetElementsByTagName("THEMES")
-        Dim d As New BExDeSer_Themes
         If nl2.Count > 0 Then
             Dim reader As New StringReader(nl2.Item(0).OuterXml)
-            Dim serial As XmlSerializer = New XmlSerializer(o.GetType())
+            Dim serial As XmlSerializer = New XmlSerializer(GetType(BExDeSer_Themes))
             o = CType(serial.Deserialize(reader), BExDeSer_Themes)
             psDefaultTheme = o.DEFAULTTHEME
             ' Only the flag "X" grants authorization; any other value, including a missing
             ' one, gives False.
-            psAuthorized = IIf(o.AUTHORIZED = "X", True, False)
+            psAuthorized = (o.AUTHORIZED = "X")
             If Not o.THEMES Is Nothing Then
                 For Each m In o.THEMES
                     Dim mm2 As BExTheme = New BExTheme(m)
