@@ -68,15 +68,15 @@ Public NotInheritable Class BExThemes
         ls.Add("CMD", "NAME_CHECK")
         ls.Add("OBJNM", iName)
         ls.Add("TLOGO", "THEM")
-        Dim y As String
+        Dim reply As String
         Dim b2 As Byte()
         Dim Message As BICS_PROV_T_MESSAGE
         CommunicationFactory.RSR_XLS_RFC.RSR_NET_INTERFACE( _
-           ls.ToString, y, _
+           ls.ToString, reply, _
            b2, _
            Message)
         ' The backend's name-check reply is passed back unchanged.
-        Return y
+        Return reply
 
     End Function
     ''' <summary>
@@ -103,7 +103,7 @@ Public NotInheritable Class BExThemes
 
     Private Shared Sub CreateFromXml(ByVal iString As String)
         Dim m As BExDeSer_Theme
-        Dim o As BExDeSer_Themes
+        Dim ThemesCollection As BExDeSer_Themes
         Dim doc As New XmlDocument
         ' With no resolver, DTDs and external entities are not fetched while parsing.
         doc.XmlResolver = Nothing
@@ -111,22 +111,22 @@ Public NotInheritable Class BExThemes
         ' Only the first THEMES element is read. In document order that is the outermost one,
         ' so the nested THEMES array is not picked first. If no THEMES element exists, the
         ' default theme and authorization keep their previous values.
-        Dim nl2 As XmlNodeList = doc.GetElementsByTagName("THEMES")
-        If nl2.Count > 0 Then
-            Dim reader As New StringReader(nl2.Item(0).OuterXml)
+        Dim themesNodes As XmlNodeList = doc.GetElementsByTagName("THEMES")
+        If themesNodes.Count > 0 Then
+            Dim reader As New StringReader(themesNodes.Item(0).OuterXml)
             Dim serial As XmlSerializer = New XmlSerializer(GetType(BExDeSer_Themes))
-            o = CType(serial.Deserialize(reader), BExDeSer_Themes)
-            psDefaultTheme = o.DEFAULTTHEME
+            ThemesCollection = CType(serial.Deserialize(reader), BExDeSer_Themes)
+            psDefaultTheme = ThemesCollection.DEFAULTTHEME
             ' Only the flag "X" grants authorization; any other value, including a missing
             ' one, gives False.
-            psAuthorized = (o.AUTHORIZED = "X")
-            If Not o.THEMES Is Nothing Then
-                For Each m In o.THEMES
-                    Dim mm2 As BExTheme = New BExTheme(m)
+            psAuthorized = (ThemesCollection.AUTHORIZED = "X")
+            If Not ThemesCollection.THEMES Is Nothing Then
+                For Each m In ThemesCollection.THEMES
+                    Dim theme As BExTheme = New BExTheme(m)
                     ' The dictionary is not cleared here, so this relies on ConnectionChanged
                     ' having emptied it. A name that is already present makes Hashtable.Add
                     ' throw.
-                    psDic.Add(mm2.Name, mm2)
+                    psDic.Add(theme.Name, theme)
                 Next
             End If
         End If
@@ -135,7 +135,7 @@ Public NotInheritable Class BExThemes
     Public Shared Sub LoadFromBackend()
         Dim ls As BExParameter = New BExParameter
         Dim b2 As Byte()
-        Dim y As String
+        Dim reply As String
         Dim t1 As Long = DateTime.Now.Ticks
         ' Below this server version nothing is requested and psLoaded stays False, so every
         ' later call checks again.
@@ -145,10 +145,10 @@ Public NotInheritable Class BExThemes
             ls.Add("APPLICATION", "THEMES")
             ls.Add("CMD", "GET_THEMES")
             CommunicationFactory.RSR_XLS_RFC.RSR_NET_INTERFACE( _
-               ls.ToString, y, _
+               ls.ToString, reply, _
                b2, _
                Message)
-            CreateFromXml(y)
+            CreateFromXml(reply)
             psLoaded = True
         End If
         ' Ticks are 100 ns each, so dividing by 1,000,000 logs tenths of a second. For
@@ -160,20 +160,20 @@ Public NotInheritable Class BExThemes
         Dim ls As BExParameter = New BExParameter
         Dim b2 As Byte()
         Dim r As StringWriter = New StringWriter
-        Dim y As String
+        Dim themesXml As String
         Dim ThemesCollection As BExDeSer_Themes
         If Not Authorized Then Throw New NotAuthorized()
         ThemesCollection = Serialize()
         Dim mSerial As XmlSerializer
         mSerial = New XmlSerializer(ThemesCollection.GetType())
         mSerial.Serialize(r, ThemesCollection)
-        y = r.GetStringBuilder.ToString
+        themesXml = r.GetStringBuilder.ToString
         ls.Add("APPLICATION", "THEMES")
         ls.Add("CMD", "SET_THEMES")
-        ls.Add("THEMES", y)
+        ls.Add("THEMES", themesXml)
         Dim Message As BICS_PROV_T_MESSAGE
         CommunicationFactory.RSR_XLS_RFC.RSR_NET_INTERFACE( _
-           ls.ToString, y, _
+           ls.ToString, themesXml, _
            b2, _
            Message)
     End Sub
